@@ -121,7 +121,7 @@ Public Class AssociateNameListview
 
         Dim sValue As String = oValue.Text
         Dim sSearch As String = oSearch.Text
-        Dim oFnt As Drawing.Font = New Drawing.Font(oValue.FontFamily.ToString, 9)
+        Dim oFnt As System.Drawing.Font = New System.Drawing.Font(oValue.FontFamily.ToString, 9)
         Dim nIdx As Integer
         Dim oSp As StackPanel = New StackPanel()
         oSp.Orientation = Orientation.Horizontal
@@ -160,7 +160,7 @@ Public Class AssociateNameListview
             nIdx = sValue.IndexOf(sSearch, 0, StringComparison.CurrentCultureIgnoreCase)
         End While
 
-        Dim oSz As Drawing.Size
+        Dim oSz As System.Drawing.Size
         oSz = Nothing
         oFnt.Dispose()
         oFnt = Nothing

@@ -174,3 +174,72 @@ Public Class CaseAttachment
 	Private moListImage As Windows.Media.Imaging.BitmapImage = Nothing
 	Private msType As String
 End Class
+
+''' <summary>
+''' The words that stand for "Case", "Client" and "Associate"; the dialogs' constructors set them.
+''' </summary>
+Public Class LabelHelper
+	Public Shared Property GlobalCaseLabel As String = "Case"
+	Public Shared Property GlobalClientLabel As String = "Client"
+	Public Shared Property GlobalAssociateLabel As String = "Associate"
+End Class
+
+Public Class MailRecipientList
+	Public Property ToList As New List(Of String)
+	Public Property CCList As New List(Of String)
+	Public Property BCCList As New List(Of String)
+End Class
+
+Public Class WorkType
+	Public Property WKCODE As String
+End Class
+
+Public Class TemplateAction
+	Public Property ActionCode As String
+End Class
+
+Public Class DocumentToOpen
+	Public Property sDocument As String
+	Public Property nTrackReference As Integer
+	Public Property nVersion As Integer
+End Class
+
+Public Class AssociateType
+	Public Property TypeCode As String
+	Public Property TypeDescription As String
+End Class
+
+''' <summary>
+''' An existing associate suggested for an address; ChangeAssociateType sets Type.
+''' </summary>
+Public Class CaseAssociateSuggestion
+	Public Property Type As String
+	Public Property Name As String
+	Public Property Code As String
+	Public Property Email As String
+End Class
+
+''' <summary>
+''' SearchText is the text AssociateNameListview highlights in the row.
+''' </summary>
+Public Class AssociateName
+	Public Property Code As String
+	Public Property AssociateTypeCode As String
+	Public Property Name As String
+	Public Property SearchText As String
+End Class
+
+Public Class SuspiciousEmailAddress
+	Public Enum PreferredSortOrder
+		Ascending
+		Descending
+	End Enum
+	Public Enum LinkedToCaseTypes
+		All
+		LinkedToCase
+		NotLinkedToCase
+	End Enum
+	Public Property Address As String
+	Public Property oSuggestions As List(Of CaseAssociateSuggestion)
+	Public Property AssociateNames As List(Of AssociateName)
+End Class

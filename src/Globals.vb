@@ -19,7 +19,7 @@ Public Class Globals
     ''' </summary>
     Private Const GWL_Style = (-16)     'Windows's Function SetWindowLong's Index
 
-    Friend Shared CanAddClientContact As Boolean
+    Public Shared CanAddClientContact As Boolean
 
     Public Shared Event AskToLog(sSource As String, sMessage As String, ex As Exception)
 

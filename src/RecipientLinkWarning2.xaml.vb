@@ -24,10 +24,10 @@ Public Class RecipientLinkWarning2
 
     Private Sub cbDoNotShowAgain_MouseEnter(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles cbDoNotShowAgain.MouseEnter
         ' The confirmation text shows only while the pointer is over the checkbox.
-        tbAreYouSure.Visibility = Windows.Visibility.Visible
+        tbAreYouSure.Visibility = System.Windows.Visibility.Visible
     End Sub
     Private Sub cbDoNotShowAgain_MouseLeave(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles cbDoNotShowAgain.MouseLeave
-        tbAreYouSure.Visibility = Windows.Visibility.Collapsed
+        tbAreYouSure.Visibility = System.Windows.Visibility.Collapsed
     End Sub
 
     Private Sub cbDoNotShowAgain_Unchecked(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles cbDoNotShowAgain.Unchecked

@@ -438,6 +438,48 @@ Partial Public Class frmSelectDocumentsToAssign
     End Sub
 
     ''' <summary>
+    ''' Shows what the caller set: the options from oQ when given, else from the properties. The
+    ''' list shows a copy of colAttachments, because DoOKClick refills colAttachments from it.
+    ''' </summary>
+    Private Sub frmSelectDocumentsToAssign_Loaded(sender As Object, e As RoutedEventArgs)
+        Dim oReg As Microsoft.Win32.RegistryKey = GetKHOUTLRegistryKey()
+        If oReg.GetValue("frmSelectDocumentsToAssign_maximized", "no") = "yes" Then
+            Me.WindowState = Windows.WindowState.Maximized
+        End If
+
+        If oQ IsNot Nothing Then
+            chkComplete.IsChecked = oQ.AssignAsCompleteAction
+            chkSingleAction.IsChecked = oQ.SaveAsSingleAction
+            chkStripEmailChain.IsChecked = oQ.StripEmailChain
+            chkUseEmailDateForAttachments.IsChecked = oQ.ApplyEmailDateToAllAttachments
+            chkGenerated.IsChecked = oQ.SetActionsGenerated
+            chkDelemail.IsChecked = oQ.ShouldDeleteEmail
+        Else
+            chkComplete.IsChecked = SetComplete
+            chkSingleAction.IsChecked = SingleAction
+            chkStripEmailChain.IsChecked = StripEmailChain
+            chkUseEmailDateForAttachments.IsChecked = ApplyEmailDateToAllAttachments
+            chkGenerated.IsChecked = SetGenerated
+            chkDelemail.IsChecked = DeleteMailAfterSaving
+        End If
+        chkRetain.IsChecked = RetainSelection
+        chkUseFileDate.IsChecked = UseFileDate
+        txtDiaryDescription.Text = DiaryDescription
+        dpDiaryDate.SelectedDate = If(SelectedDate = Date.MinValue, Date.Today, SelectedDate)
+
+        lvDocuments.ItemsSource = New List(Of AttachmentEntry)(colAttachments)
+
+        If mbUseDocFolders Then
+            RaiseEvent GetDocFolderTree(CaseCode, moDocFolders)
+            tmrLoadDocFolders = New System.Windows.Forms.Timer
+            tmrLoadDocFolders.Interval = 100
+            tmrLoadDocFolders.Start()
+        Else
+            dfControl.Visibility = Windows.Visibility.Collapsed
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Handles both the Preview button and focus on a row's text boxes. Errors are ignored, for
     ''' example when the sender's DataContext is not an AttachmentEntry.
     ''' </summary>
