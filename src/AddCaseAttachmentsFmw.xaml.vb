@@ -111,13 +111,16 @@ Public Class AddCaseAttachmentsFmw
         End If
     End Sub
     ''' <summary>
-    ''' DoEvents pumps the Windows Forms queue so the cleared preview is handled before the window
-    ''' closes.
+    ''' The window state is saved for the next Loaded. DoEvents pumps the Windows Forms queue so the
+    ''' cleared preview is handled before the window closes; with protected mode on, the readers the
+    ''' preview started are then ended.
     ''' </summary>
     Private Sub AddCaseAttachmentsFmw_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+        Me.SaveWindowState()
         Me.msPreviewTemp = "about:blank"
         Me.pvPreview.Clear()
         System.Windows.Forms.Application.DoEvents()
+        If Globals.IsAdobeProtectedModeEnabled Then Globals.KillAdobeProcesses(Me.moPreviouslyLoadedAdobes)
     End Sub
     ''' <summary>
     ''' colDocumentTypes must be set before the window loads, because ProcessTypeFilter loops over

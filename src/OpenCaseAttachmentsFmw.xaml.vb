@@ -129,13 +129,16 @@ Partial Public Class OpenCaseAttachmentsFmw
     End Sub
 
     ''' <summary>
-    ''' The preview is blanked before close, and DoEvents pumps pending Windows Forms messages so
-    ''' the clear is processed before the window goes.
+    ''' The window state is saved for the next Loaded. The preview is blanked before close, and
+    ''' DoEvents pumps pending Windows Forms messages so the clear is processed before the window
+    ''' goes; with protected mode on, the readers the preview started are then ended.
     ''' </summary>
     Private Sub OpenCaseAttachmentsFmw_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
+        SaveWindowState()
         msPreviewTemp = "about:blank"
         pvPreview.Clear()
         System.Windows.Forms.Application.DoEvents()
+        If IsAdobeProtectedModeEnabled Then KillAdobeProcesses(moPreviouslyLoadedAdobes)
     End Sub
 
     Private Sub OpenCaseAttachmentsFmw_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded

@@ -130,6 +130,7 @@ Partial Public Class frmSelectDocumentsToAssign
     ''' </summary>
     Private Sub frmSelectDocumentsToAssign_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         KillMyTimers()
+        SaveWindowState()
         If Me.Cancelled Then
             DiaryDescription = ""
             UseFileDate = True
