@@ -10,14 +10,12 @@ Namespace MsgReader
         ''' </summary>
         Public Property IncludeHeader As Boolean
         Public ReadOnly Property HTMLBody As String = ""
-        Private mbNoLDAP As Boolean
 
         ''' <summary>
         ''' Addresses are shown as stored, without directory look-ups; the package never makes
-        ''' any, so the flag is only kept.
+        ''' any, so there is nothing to switch off.
         ''' </summary>
         Public Sub NoLDAP(ByVal bNoLDAP As Boolean)
-            mbNoLDAP = bNoLDAP
         End Sub
 
         Public Sub LoadFile(ByVal sPath As String)
