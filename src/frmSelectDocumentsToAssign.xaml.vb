@@ -465,6 +465,8 @@ Partial Public Class frmSelectDocumentsToAssign
         End If
         chkRetain.IsChecked = RetainSelection
         chkUseFileDate.IsChecked = UseFileDate
+        lblCaseCode.GetBindingExpression(TextBlock.TextProperty).UpdateTarget()
+        lblCaseDesc.GetBindingExpression(TextBlock.TextProperty).UpdateTarget()
         txtDiaryDescription.Text = DiaryDescription
         dpDiaryDate.SelectedDate = If(SelectedDate = Date.MinValue, Date.Today, SelectedDate)
 
