@@ -578,17 +578,21 @@ Public Class AddCaseAttachmentsFmw
                 End If
                 ' bConverted, not the check box, tells the handler whether a PDF was produced.
                 ' nLinkToFileOption is the cmbLinkToFile index: 0 attaches the file, 1 attaches a
-                ' link.
-                RaiseEvent AttachDocument(CInt(oAttachment.TrackReference),
-                                          nFolderID,
-                                          oAttachment.FilePath,
-                                          oAttachment.UNCFilePath,
-                                          oAttachment.Document,
-                                          oAttachment.Extension,
-                                          bConverted,
-                                          cbIncludeTrackChanges.IsChecked,
-                                          Me.cmbLinkToFile.SelectedIndex,
-                                          Me.cbRemoveTrackreference.IsChecked)
+                ' link. A failure on one row is logged and the remaining rows are still attached.
+                Try
+                    RaiseEvent AttachDocument(CInt(oAttachment.TrackReference),
+                                              nFolderID,
+                                              oAttachment.FilePath,
+                                              oAttachment.UNCFilePath,
+                                              oAttachment.Document,
+                                              oAttachment.Extension,
+                                              bConverted,
+                                              cbIncludeTrackChanges.IsChecked,
+                                              Me.cmbLinkToFile.SelectedIndex,
+                                              Me.cbRemoveTrackreference.IsChecked)
+                Catch ex As System.Exception
+                    DoAskToLog(TypeName(Me), "Could not attach " & oAttachment.UNCFilePath, ex)
+                End Try
             Next
         Catch ex As System.Exception
             'there might be an error if we double clicked an attachment, in which case SelectedItems.Count=0
@@ -1100,6 +1104,8 @@ Public Class AddCaseAttachmentsFmw
         Catch ex As System.Exception
             'do nothing
         End Try
+        ' A filter popup left open is closed and applied first, so the sort still changes.
+        LeavePopups()
         If Not Me.poClass.IsOpen Then
             If Me.msSorting = "7" Then
                 Me.msSorting = "8"
@@ -1130,6 +1136,8 @@ Public Class AddCaseAttachmentsFmw
         Catch ex As System.Exception
             'do nothing
         End Try
+        ' A filter popup left open is closed and applied first, so the sort still changes.
+        LeavePopups()
         If Not Me.poClass.IsOpen Then
             If Me.msSorting = "9" Then
                 Me.msSorting = "10"

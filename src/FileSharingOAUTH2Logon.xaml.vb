@@ -76,6 +76,11 @@ Public Class FileSharingOAUTH2Logon
     Public Shared Function DeleteUrlCacheEntry(ByVal lpszUrlName As IntPtr) As Boolean
     End Function
 
+    ' No SetLastError here, so closing the probe handle keeps the error code that ClearCache reads.
+    <DllImport("wininet", CharSet:=CharSet.Auto, CallingConvention:=CallingConvention.StdCall)>
+    Public Shared Function FindCloseUrlCache(ByVal hEnumHandle As IntPtr) As Boolean
+    End Function
+
 
     Private WithEvents wbLogin As WebBrowser
 
@@ -113,6 +118,7 @@ Public Class FileSharingOAUTH2Logon
         ' Passing IntPtr.Zero as the handle applies the option to the whole process rather than
         ' one connection.
         InternetSetOption(IntPtr.Zero, INTERNET_OPTION_SUPPRESS_BEHAVIOR, myItem, mySize)
+        Marshal.FreeCoTaskMem(myItem)
 
 
         Me.wbLogin = New WebBrowser
@@ -167,12 +173,14 @@ Public Class FileSharingOAUTH2Logon
                 ' requested. k is filled by reference on each find call.
                 DeleteUrlCacheGroup(k, 2, IntPtr.Zero)
             Loop While (FindNextUrlCacheGroup(pEnum, k, IntPtr.Zero))
+            FindCloseUrlCache(pEnum)
         End If
 
         Dim bufferSize As Integer = 0
         ' This first call passes no buffer, only to learn the size the first entry needs. Its
-        ' handle is replaced by the call below.
+        ' handle, if any, is closed before the call below replaces it.
         Dim hCacheDir As IntPtr = FindFirstUrlCacheEntry(Nothing, IntPtr.Zero, bufferSize)
+        If hCacheDir <> IntPtr.Zero Then FindCloseUrlCache(hCacheDir)
 
         ' Entry deletion runs only when the size probe reports 122. Any other result skips it.
         If Marshal.GetLastWin32Error = 122 Then '(ERROR_INSUFFICIENT_BUFFER)
@@ -211,6 +219,7 @@ Public Class FileSharingOAUTH2Logon
                     End If
 
                 Loop While (flag)
+                FindCloseUrlCache(hCacheDir)
 
             End If
             ' p is allocated only inside this branch, so it is freed here, including after a
@@ -463,9 +472,14 @@ Public Class FileSharingOAUTH2Logon
 
         If Not String.IsNullOrEmpty(sQuery) Then
             If sQuery.IndexOf("?code=") > -1 Then
-                ' The value after "?code=" is kept, up to the next "&". For example,
-                ' "?code=abc123&state=x" gives "abc123"; 6 is the length of "?code=".
+                ' The value after "?code=" or "&code=" is kept, up to the next "&". For example,
+                ' "?code=abc123&state=x" gives "abc123"; 6 is the length of "?code=". A query
+                ' with no code parameter, such as an error reply, gives no code.
                 sQuery = sQuery.Substring(sQuery.IndexOf("?code=") + 6)
+            ElseIf sQuery.IndexOf("&code=") > -1 Then
+                sQuery = sQuery.Substring(sQuery.IndexOf("&code=") + 6)
+            Else
+                sQuery = String.Empty
             End If
 
         End If

@@ -84,6 +84,7 @@ Public Class Globals
                 sType = "Adobe"
         End Select
 
+        oFWReg.Close()
         ' Cached for the life of the process; later registry changes are not seen until
         ' restart.
         msAdobeViewer = sType
@@ -144,6 +145,8 @@ Public Class Globals
         If oRegKey Is Nothing Then
             Return Nothing
         End If
+        oEvlavel.Close()
+        oSoftware.Close()
         Return oRegKey
     End Function
 
@@ -519,6 +522,7 @@ Public Class Globals
 
             Dim objSoftware As Microsoft.Win32.RegistryKey
             Dim objAdobe As Microsoft.Win32.RegistryKey
+            Dim objParent As Microsoft.Win32.RegistryKey
             objSoftware = Nothing
             Try
                 objSoftware = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -548,6 +552,7 @@ Public Class Globals
                 ' Walks HKCU\Software\Adobe\Acrobat Reader\DC\Privileged read-only. Any
                 ' missing level counts as disabled, and that result is cached.
                 objAdobe = objSoftware.OpenSubKey("Adobe", False)
+                objSoftware.Close()
             Catch ex As Exception
                 mnIsAdobeProtectedModeEnabled = 2
                 Return False
@@ -559,7 +564,9 @@ Public Class Globals
             End If
 
             Try
+                objParent = objAdobe
                 objAdobe = objAdobe.OpenSubKey("Acrobat Reader", False)
+                objParent.Close()
             Catch ex As Exception
                 mnIsAdobeProtectedModeEnabled = 2
                 Return False
@@ -571,7 +578,9 @@ Public Class Globals
             End If
 
             Try
+                objParent = objAdobe
                 objAdobe = objAdobe.OpenSubKey("DC", False)
+                objParent.Close()
             Catch ex As Exception
                 mnIsAdobeProtectedModeEnabled = 2
                 Return False
@@ -583,7 +592,9 @@ Public Class Globals
             End If
 
             Try
+                objParent = objAdobe
                 objAdobe = objAdobe.OpenSubKey("Privileged", False)
+                objParent.Close()
             Catch ex As Exception
                 mnIsAdobeProtectedModeEnabled = 2
                 Return False
@@ -602,6 +613,8 @@ Public Class Globals
                     Return True
                 End If
             Catch ex As Exception
+            Finally
+                objAdobe.Close()
             End Try
 
             mnIsAdobeProtectedModeEnabled = 2
@@ -658,7 +671,7 @@ Public Class Globals
     End Sub
     Public Shared Function CheckString(obj As Object) As String
         Try
-            If obj Is Nothing Or obj = "" Then
+            If obj Is Nothing OrElse obj.ToString = "" Then
                 Return ""
             Else
                 Return obj.ToString

@@ -612,20 +612,22 @@ Partial Public Class OpenCaseAttachmentsFmw
                 End If
             End If
 
-            ' One OpenDocument event is raised per selected item, in SelectedItems order. The
-            ' whole loop sits in one Try, so an exception on one item, such as a TrackReference
-            ' that CInt cannot convert, skips the remaining items without any message.
+            ' One OpenDocument event is raised per selected item, in SelectedItems order. An
+            ' exception on one item, such as a TrackReference that CInt cannot convert, is logged
+            ' and the remaining items are still opened.
             For Each oatt As CaseAttachment In lvCaseDocuments.SelectedItems
+                Try
+                    Dim oDocToOpen As New DocumentToOpen
+                    With oDocToOpen
+                        .sDocument = oatt.UNCFilePath
+                        .nTrackReference = CInt(oatt.TrackReference)
+                        .nVersion = 0
+                    End With
 
-                Dim oDocToOpen As New DocumentToOpen
-                With oDocToOpen
-                    .sDocument = oatt.UNCFilePath
-                    .nTrackReference = CInt(oatt.TrackReference)
-                    .nVersion = 0
-                End With
-
-                RaiseEvent OpenDocument(oDocToOpen)
-
+                    RaiseEvent OpenDocument(oDocToOpen)
+                Catch ex As Exception
+                    DoAskToLog(TypeName(Me), "Could not open " & oatt.UNCFilePath, ex)
+                End Try
             Next
         Catch ex As Exception
 
@@ -1096,6 +1098,8 @@ Partial Public Class OpenCaseAttachmentsFmw
 
         End Try
 
+        ' A filter popup left open is closed and applied first, so the sort still changes.
+        LeavePopups()
         If Not poClass.IsOpen Then
             Select Case msSorting
                 Case "7"
@@ -1131,6 +1135,8 @@ Partial Public Class OpenCaseAttachmentsFmw
 
         End Try
 
+        ' A filter popup left open is closed and applied first, so the sort still changes.
+        LeavePopups()
         If Not poClass.IsOpen Then
             Select Case msSorting
                 Case "9"
@@ -1324,6 +1330,9 @@ Partial Public Class OpenCaseAttachmentsFmw
 
     Private Sub SetPreviewPDFZoom()
 
+        ' Activated calls this again, so the handler attached at the end is first taken off; the
+        ' stored zoom is then applied without being written back.
+        RemoveHandler Me.pvPreview.PDFZoomSettingChanged, AddressOf PDFZoomSettingChanged
         Dim oReg As RegistryKey = GetKHOUTLRegistryKey()
 
         Dim blnFitToWidth As Boolean = True

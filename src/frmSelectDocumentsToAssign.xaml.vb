@@ -265,6 +265,10 @@ Partial Public Class frmSelectDocumentsToAssign
             End If
             CancelWindow = Nothing
             If bCancel Then
+                ' The dialog stays open, so the idle auto-submit that KillMyTimers ended starts again.
+                mtIdleDialog = New System.Windows.Forms.Timer()
+                mtIdleDialog.Interval = 900000
+                mtIdleDialog.Start()
                 Exit Sub
             End If
         End If
