@@ -246,8 +246,8 @@ Partial Public Class OpenCaseAttachmentsFmw
 #Region "filter and sort"
     ''' <summary>
     ''' Closing a popup commits its filter, because ProcessClassFilter and ProcessTypeFilter raise
-    ''' CriteriaChanged. This runs on window mouse-down, resize and move, and it also cancels any
-    ''' pending preview.
+    ''' CriteriaChanged. This runs on window mouse-down, resize and move and on the date and entered
+    ''' header clicks, and it also cancels any pending preview.
     ''' </summary>
     Public Sub LeavePopups()
         'a good a place as any to stop the preview timer
