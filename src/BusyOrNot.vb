@@ -70,14 +70,14 @@ Friend Class BusyOrNot
 
 		Try
 			If Application.Current IsNot Nothing AndAlso Application.Current.Dispatcher IsNot Nothing Then
-				Application.Current.Dispatcher.Invoke(Sub() KillMouse(), DispatcherPriority.Background)
+				Application.Current.Dispatcher.Invoke(Sub() RestoreCursor(), DispatcherPriority.Background)
 			End If
 		Catch
 		End Try
 
 	End Sub
 
-	Private Shared Sub KillMouse()
+	Private Shared Sub RestoreCursor()
 		Try
 			Mouse.SetCursor(Cursors.Arrow)
 		Catch

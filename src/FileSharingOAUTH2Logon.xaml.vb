@@ -247,31 +247,29 @@ Public Class FileSharingOAUTH2Logon
         End If
 
 
-        Dim oUSuckets As Object = Nothing
-        Dim oPSuckets As Object = Nothing
-        Dim oUSucket As Object
-        Dim oPSucket As Object
+        Dim oUserNameField As Object = Nothing
+        Dim oPasswordField As Object = Nothing
 
         Try
-            oUSuckets = wbLogin.Document.getElementsByName("email").item(0)
+            oUserNameField = wbLogin.Document.getElementsByName("email").item(0)
         Catch
         End Try
-        If oUSuckets Is Nothing Then
+        If oUserNameField Is Nothing Then
             ' The fallback lookup runs only when the first one threw or returned nothing.
             Try
-                oUSuckets = wbLogin.Document.getelementsbyname("email").item(0)
+                oUserNameField = wbLogin.Document.getelementsbyname("email").item(0)
             Catch
             End Try
         End If
 
 
         Try
-            oPSuckets = wbLogin.Document.getElementsByName("password").item(0)
+            oPasswordField = wbLogin.Document.getElementsByName("password").item(0)
         Catch
         End Try
-        If oPSuckets Is Nothing Then
+        If oPasswordField Is Nothing Then
             Try
-                oPSuckets = wbLogin.Document.getelementsbyname("password").item(0)
+                oPasswordField = wbLogin.Document.getelementsbyname("password").item(0)
             Catch
             End Try
         End If
@@ -281,25 +279,23 @@ Public Class FileSharingOAUTH2Logon
 
             bContinue = True
 
-            oUSucket = oUSuckets
             ' The form is submitted only when both fields were found and both stored values are
             ' non-empty. Otherwise the user completes the page.
-            If oUSucket Is Nothing Then
+            If oUserNameField Is Nothing Then
                 bContinue = False
             ElseIf String.IsNullOrEmpty(msUserName) Then
                 bContinue = False
             Else
-                oUSucket.value = msUserName
+                oUserNameField.value = msUserName
             End If
 
             If bContinue Then
-                oPSucket = oPSuckets
-                If oPSucket Is Nothing Then
+                If oPasswordField Is Nothing Then
                     bContinue = False
                 ElseIf String.IsNullOrEmpty(msPassword) Then
                     bContinue = False
                 Else
-                    oPSucket.value = msPassword
+                    oPasswordField.value = msPassword
                 End If
             End If
 

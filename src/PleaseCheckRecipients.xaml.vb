@@ -44,12 +44,12 @@ Public Class PleaseCheckRecipients
 
     Private Sub PleaseCheckRecipients_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
         Dim nTime As Long = DateTime.Now.Ticks
-        Dim otNow As New TimeSpan(nTime - mnDialogLoaded)
+        Dim oSpan As New TimeSpan(nTime - mnDialogLoaded)
 
         ' Only dialogs left open longer than two minutes offer to log.
-        If otNow.TotalMinutes > 2 Then
+        If oSpan.TotalMinutes > 2 Then
             'Ask if the user wishes to log this event
-            Globals.DoAskToLog(TypeName(Me), "Dialog ignored for " & otNow.TotalMinutes.ToString & " minutes", Nothing)
+            Globals.DoAskToLog(TypeName(Me), "Dialog ignored for " & oSpan.TotalMinutes.ToString & " minutes", Nothing)
         End If
     End Sub
 

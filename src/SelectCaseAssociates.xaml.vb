@@ -36,25 +36,25 @@ Public Class SelectCaseAssociates
         Me.txtCC.Text = ""
         Me.txtBCC.Text = ""
 
-        For Each chk As String In CurrentRecList.ToList
+        For Each sAddress As String In CurrentRecList.ToList
             If Me.txtTo.Text <> "" Then
                 Me.txtTo.Text = Me.txtTo.Text & "; "
             End If
-            Me.txtTo.Text = Me.txtTo.Text & chk
+            Me.txtTo.Text = Me.txtTo.Text & sAddress
         Next
 
-        For Each chk As String In CurrentRecList.CCList
+        For Each sAddress As String In CurrentRecList.CCList
             If Me.txtCC.Text <> "" Then
                 Me.txtCC.Text = Me.txtCC.Text & "; "
             End If
-            Me.txtCC.Text = Me.txtCC.Text & chk
+            Me.txtCC.Text = Me.txtCC.Text & sAddress
         Next
 
-        For Each chk As String In CurrentRecList.BCCList
+        For Each sAddress As String In CurrentRecList.BCCList
             If Me.txtBCC.Text <> "" Then
                 Me.txtBCC.Text = Me.txtBCC.Text & "; "
             End If
-            Me.txtBCC.Text = Me.txtBCC.Text & chk
+            Me.txtBCC.Text = Me.txtBCC.Text & sAddress
         Next
     End Sub
     ''' <summary>
@@ -91,11 +91,11 @@ Public Class SelectCaseAssociates
     ''' Removes every case-insensitive match, not just the first. The index only advances when
     ''' nothing was removed, because RemoveAt shifts the later items down.
     ''' </summary>
-    Private Sub RemoveListItemFrom(ByVal TL As List(Of String), ByVal sValue As String)
+    Private Sub RemoveListItemFrom(ByVal colAddresses As List(Of String), ByVal sValue As String)
         Dim lnIX As Integer = 0
-        While lnIX < (TL.Count)
-            If TL.Item(lnIX).ToLower = sValue.ToLower Then
-                TL.RemoveAt(lnIX)
+        While lnIX < (colAddresses.Count)
+            If colAddresses.Item(lnIX).ToLower = sValue.ToLower Then
+                colAddresses.RemoveAt(lnIX)
             Else
                 lnIX = lnIX + 1
             End If
@@ -106,13 +106,13 @@ Public Class SelectCaseAssociates
     ''' Matching ignores case, so an address already present keeps its existing spelling and is
     ''' never added twice.
     ''' </summary>
-    Private Sub AddListItemTo(ByVal TL As List(Of String), ByVal sValue As String)
-        For lnIX As Integer = 0 To (TL.Count - 1)
-            If TL.Item(lnIX).ToLower = sValue.ToLower Then
+    Private Sub AddListItemTo(ByVal colAddresses As List(Of String), ByVal sValue As String)
+        For lnIX As Integer = 0 To (colAddresses.Count - 1)
+            If colAddresses.Item(lnIX).ToLower = sValue.ToLower Then
                 Exit Sub
             End If
         Next
-        TL.Add(sValue)
+        colAddresses.Add(sValue)
 
     End Sub
 #End Region
@@ -126,12 +126,12 @@ Public Class SelectCaseAssociates
     ''' same order.
     ''' </summary>
     Private Sub btnTo_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnTo.Click
-        Dim assc As LorroRix.CaseAssociate
+        Dim oAssociate As LorroRix.CaseAssociate
 
-        For Each assc In lvAssociates.SelectedItems
-            RemoveListItemFrom(Me.CurrentRecList.CCList, assc.Email)
-            RemoveListItemFrom(Me.CurrentRecList.BCCList, assc.Email)
-            AddListItemTo(Me.CurrentRecList.ToList, assc.Email)
+        For Each oAssociate In lvAssociates.SelectedItems
+            RemoveListItemFrom(Me.CurrentRecList.CCList, oAssociate.Email)
+            RemoveListItemFrom(Me.CurrentRecList.BCCList, oAssociate.Email)
+            AddListItemTo(Me.CurrentRecList.ToList, oAssociate.Email)
         Next
         SetTextBoxes()
 
@@ -139,12 +139,12 @@ Public Class SelectCaseAssociates
     End Sub
 
     Private Sub btnCC_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnCC.Click
-        Dim assc As LorroRix.CaseAssociate
+        Dim oAssociate As LorroRix.CaseAssociate
 
-        For Each assc In lvAssociates.SelectedItems
-            RemoveListItemFrom(Me.CurrentRecList.ToList, assc.Email)
-            RemoveListItemFrom(Me.CurrentRecList.BCCList, assc.Email)
-            AddListItemTo(Me.CurrentRecList.CCList, assc.Email)
+        For Each oAssociate In lvAssociates.SelectedItems
+            RemoveListItemFrom(Me.CurrentRecList.ToList, oAssociate.Email)
+            RemoveListItemFrom(Me.CurrentRecList.BCCList, oAssociate.Email)
+            AddListItemTo(Me.CurrentRecList.CCList, oAssociate.Email)
         Next
         SetTextBoxes()
 
@@ -152,12 +152,12 @@ Public Class SelectCaseAssociates
     End Sub
 
     Private Sub btnBCC_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnBCC.Click
-        Dim assc As LorroRix.CaseAssociate
+        Dim oAssociate As LorroRix.CaseAssociate
 
-        For Each assc In lvAssociates.SelectedItems
-            RemoveListItemFrom(Me.CurrentRecList.ToList, assc.Email)
-            RemoveListItemFrom(Me.CurrentRecList.CCList, assc.Email)
-            AddListItemTo(Me.CurrentRecList.BCCList, assc.Email)
+        For Each oAssociate In lvAssociates.SelectedItems
+            RemoveListItemFrom(Me.CurrentRecList.ToList, oAssociate.Email)
+            RemoveListItemFrom(Me.CurrentRecList.CCList, oAssociate.Email)
+            AddListItemTo(Me.CurrentRecList.BCCList, oAssociate.Email)
         Next
         SetTextBoxes()
 
@@ -234,32 +234,32 @@ Public Class SelectCaseAssociates
     ''' goes to To.
     ''' </summary>
     Private Sub lvAssociates_MouseDoubleClick(sender As Object, e As System.Windows.Input.MouseButtonEventArgs) Handles lvAssociates.MouseDoubleClick
-        Dim assc As LorroRix.CaseAssociate
+        Dim oAssociate As LorroRix.CaseAssociate
 
         Select Case msLastFocus
             Case "CC"
-                For Each assc In lvAssociates.SelectedItems
-                    RemoveListItemFrom(Me.CurrentRecList.ToList, assc.Email)
-                    RemoveListItemFrom(Me.CurrentRecList.BCCList, assc.Email)
-                    AddListItemTo(Me.CurrentRecList.CCList, assc.Email)
+                For Each oAssociate In lvAssociates.SelectedItems
+                    RemoveListItemFrom(Me.CurrentRecList.ToList, oAssociate.Email)
+                    RemoveListItemFrom(Me.CurrentRecList.BCCList, oAssociate.Email)
+                    AddListItemTo(Me.CurrentRecList.CCList, oAssociate.Email)
                 Next
                 SetTextBoxes()
 
                 lvAssociates.SelectedItems.Clear()
             Case "BCC"
-                For Each assc In lvAssociates.SelectedItems
-                    RemoveListItemFrom(Me.CurrentRecList.ToList, assc.Email)
-                    RemoveListItemFrom(Me.CurrentRecList.CCList, assc.Email)
-                    AddListItemTo(Me.CurrentRecList.BCCList, assc.Email)
+                For Each oAssociate In lvAssociates.SelectedItems
+                    RemoveListItemFrom(Me.CurrentRecList.ToList, oAssociate.Email)
+                    RemoveListItemFrom(Me.CurrentRecList.CCList, oAssociate.Email)
+                    AddListItemTo(Me.CurrentRecList.BCCList, oAssociate.Email)
                 Next
                 SetTextBoxes()
 
                 lvAssociates.SelectedItems.Clear()
             Case Else
-                For Each assc In lvAssociates.SelectedItems
-                    RemoveListItemFrom(Me.CurrentRecList.CCList, assc.Email)
-                    RemoveListItemFrom(Me.CurrentRecList.BCCList, assc.Email)
-                    AddListItemTo(Me.CurrentRecList.ToList, assc.Email)
+                For Each oAssociate In lvAssociates.SelectedItems
+                    RemoveListItemFrom(Me.CurrentRecList.CCList, oAssociate.Email)
+                    RemoveListItemFrom(Me.CurrentRecList.BCCList, oAssociate.Email)
+                    AddListItemTo(Me.CurrentRecList.ToList, oAssociate.Email)
                 Next
                 SetTextBoxes()
 
@@ -288,38 +288,38 @@ Public Class SelectCaseAssociates
     ''' <summary>
     ''' Whitespace-only text shows the full list again. Otherwise an associate is kept if the
     ''' trimmed text appears anywhere in Name, Code, Email or FullName, ignoring case under the
-    ''' current culture. gbFound ensures each associate is added at most once.
+    ''' current culture. bFound ensures each associate is added at most once.
     ''' </summary>
     Private Sub txtSearch_TextChanged(sender As Object, e As System.Windows.Controls.TextChangedEventArgs) Handles txtSearch.TextChanged
         If txtSearch.Text.Trim = "" Then
             lvAssociates.ItemsSource = associateList
         Else
             Dim searchList As New List(Of CaseAssociate)
-            Dim gbFound As Boolean
+            Dim bFound As Boolean
 
-            For Each asct In associateList
-                gbFound = False
+            For Each oAssociate In associateList
+                bFound = False
 
-                If asct.Name.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
-                    searchList.Add(asct)
-                    gbFound = True
+                If oAssociate.Name.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
+                    searchList.Add(oAssociate)
+                    bFound = True
                 End If
-                If Not gbFound Then
-                    If asct.Code.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
-                        searchList.Add(asct)
-                        gbFound = True
+                If Not bFound Then
+                    If oAssociate.Code.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
+                        searchList.Add(oAssociate)
+                        bFound = True
                     End If
                 End If
-                If Not gbFound Then
-                    If asct.Email.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
-                        searchList.Add(asct)
-                        gbFound = True
+                If Not bFound Then
+                    If oAssociate.Email.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
+                        searchList.Add(oAssociate)
+                        bFound = True
                     End If
                 End If
-                If Not gbFound Then
-                    If asct.FullName.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
-                        searchList.Add(asct)
-                        gbFound = True
+                If Not bFound Then
+                    If oAssociate.FullName.IndexOf(txtSearch.Text.Trim, 0, StringComparison.CurrentCultureIgnoreCase) > -1 Then
+                        searchList.Add(oAssociate)
+                        bFound = True
                     End If
                 End If
             Next

@@ -42,10 +42,10 @@ Public Class frmSaveEmailQuestion
 
     Private Sub frmSaveEmailQuestion_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         Dim nTicksNow As Long = DateTime.Now.Ticks
-        Dim oTSDal As New TimeSpan(nTicksNow - mnDialogLoaded)
+        Dim oSpan As New TimeSpan(nTicksNow - mnDialogLoaded)
         ' Logs only past two minutes; for example, 150 seconds open logs "2.5 minutes".
-        If oTSDal.TotalMinutes > 2 Then
-            DoAskToLog(TypeName(Me), "Dialog ignored for " & oTSDal.TotalMinutes.ToString & " minutes", Nothing)
+        If oSpan.TotalMinutes > 2 Then
+            DoAskToLog(TypeName(Me), "Dialog ignored for " & oSpan.TotalMinutes.ToString & " minutes", Nothing)
         End If
     End Sub
 
