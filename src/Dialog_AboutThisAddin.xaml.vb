@@ -51,7 +51,6 @@ Class AboutThisAddin
     Private Property CaseLabel As String
     Private Property ClientLabel As String
     Private Property AssociateLabel As String
-    Private mnLastHeaderLeftButtonUp As Boolean
 
     ''' <summary>
     ''' This only enables or disables the three case-detail checkboxes. btnOk_Click still reads
@@ -409,23 +408,15 @@ Class AboutThisAddin
                   "If you choose ""Yes"", Outlook will be closed forcibly and you" & vbCrLf &
                   "will lose any work that you have not saved." & vbCrLf &
                   vbCrLf & "Are you sure you want to uninstall this product right now?", vbYesNo + vbDefaultButton2, "Uninstalling Evlavel Outlook Integration") = vbYes Then
-            Dim sUninstaller As String
-            Dim sfolder As String
-            Dim sUnin As String = ""
-            sfolder = ""
+            Dim sUninstallerFolder As String = ""
             Try
-                sfolder = Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-                If String.IsNullOrEmpty(sfolder) Then sfolder = ""
-                If sfolder.IndexOf(",") >= 0 Then
-                    sfolder = sfolder.Substring(0, sfolder.IndexOf(","))
-                End If
                 ' CodeBase is a file URI. LocalPath turns it into a path and the file name is cut
                 ' off, so C:\Addin\X.dll gives C:\Addin.
-                Dim fname As New Uri(Reflection.Assembly.GetExecutingAssembly.CodeBase)
-                sUnin = fname.LocalPath
-                Dim n As Integer = sUnin.LastIndexOf("\")
+                Dim oCodeBase As New Uri(Reflection.Assembly.GetExecutingAssembly.CodeBase)
+                sUninstallerFolder = oCodeBase.LocalPath
+                Dim n As Integer = sUninstallerFolder.LastIndexOf("\")
                 If n >= 0 Then
-                    sUnin = sUnin.Substring(0, n)
+                    sUninstallerFolder = sUninstallerFolder.Substring(0, n)
                 End If
             Catch ex As Exception
 
@@ -433,27 +424,27 @@ Class AboutThisAddin
 
             ' The fallbacks apply only when the assembly folder could not be found: first the
             ' current directory, then the 32-bit system folder.
-            If sUnin = "" Then
+            If sUninstallerFolder = "" Then
                 Try
-                    sUnin = System.IO.Directory.GetCurrentDirectory
+                    sUninstallerFolder = System.IO.Directory.GetCurrentDirectory
                 Catch ex As Exception
 
                 End Try
             End If
-            If sUnin = "" Then
+            If sUninstallerFolder = "" Then
                 Try
-                    sUnin = Environment.GetFolderPath(Environment.SpecialFolder.SystemX86)
+                    sUninstallerFolder = Environment.GetFolderPath(Environment.SpecialFolder.SystemX86)
                 Catch ex As Exception
-                    sUnin = ""
+                    sUninstallerFolder = ""
                 End Try
             End If
             ' This is checked before closing so the dialog stays open when the batch file is
             ' absent. This handler never runs it; the caller reads Uninstall after close.
-            If Not (KHNetworkSecurity.NetworkSecurity.FileExists(sUnin & "\UninstallUAC.bat")) Then
+            If Not (KHNetworkSecurity.NetworkSecurity.FileExists(sUninstallerFolder & "\UninstallUAC.bat")) Then
                 MsgBox("Could not find the Uninstaller. Uninstall cannot proceed. You can still uninstall this product through your Control Panel.", vbExclamation, "Cannot uninstall")
                 Exit Sub
             End If
-            If sUnin <> "" Then
+            If sUninstallerFolder <> "" Then
                 Try
                     Cancelled = False
                     Uninstall = True
