@@ -8,8 +8,6 @@ Imports System.Windows.Threading
 Public Class AddCaseAttachmentsFmw
     Private WithEvents tmrLoadDocFolders As Windows.Forms.Timer
     Dim mnDialogLoaded As Long
-    Dim gbHeaderDoubleClicked As Boolean
-    Dim mnLastHeaderLeftButtonUp As Long
     Dim mbUseDocFolders As Boolean
     Dim moDocFolders As DataSet = Nothing
     ''' <summary>
@@ -823,7 +821,6 @@ Public Class AddCaseAttachmentsFmw
         Dim oTextBlock As Controls.TextBlock = Nothing
         Dim oOriginalSource As Object = Nothing
         Dim oParent As ListViewItem = Nothing
-        Dim oNOTHING As Object = Nothing
         Try
             oTextBlock = TryCast(e.OriginalSource, Controls.TextBlock)
         Catch ex As System.Exception
@@ -863,7 +860,6 @@ Public Class AddCaseAttachmentsFmw
     ''' </summary>
     Private Sub DoSelectionChanged()
         Dim bShowPreview As Boolean
-        Dim nCounter As Integer
         Dim oAttachment As CaseAttachment
 
         'any time selection changes, restop message closer
@@ -918,7 +914,6 @@ Public Class AddCaseAttachmentsFmw
             End If
             ' The flags are rebuilt to match exactly the current selection, so a deselected row
             ' counts as new when it is picked again.
-            nCounter = 0
             For Each oAttachment In Me.lvCaseDocuments.Items
                 oAttachment.AlreadyClicked = False
             Next

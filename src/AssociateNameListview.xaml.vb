@@ -160,8 +160,6 @@ Public Class AssociateNameListview
             nIdx = sValue.IndexOf(sSearch, 0, StringComparison.CurrentCultureIgnoreCase)
         End While
 
-        Dim oSz As System.Drawing.Size
-        oSz = Nothing
         oFnt.Dispose()
         oFnt = Nothing
     End Sub

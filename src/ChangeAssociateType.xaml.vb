@@ -64,7 +64,6 @@ Public Class ChangeAssociateType
     End Sub
 
     Private Sub ProcessSelectedItem()
-        Dim sType As String = ""
         If lvAssociateTypes Is Nothing Then Exit Sub
         If lvAssociateTypes.SelectedItems Is Nothing Then Exit Sub
         ' Without exactly one selection, OK does nothing and the dialog stays open.
@@ -73,8 +72,7 @@ Public Class ChangeAssociateType
         If oType Is Nothing Then Exit Sub
         If oSug Is Nothing Then Exit Sub
 
-        sType = oType.TypeCode
-        oSug.Type = sType
+        oSug.Type = oType.TypeCode
         Window.GetWindow(Me).Close()
 
     End Sub

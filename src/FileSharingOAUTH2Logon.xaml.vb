@@ -144,15 +144,9 @@ Public Class FileSharingOAUTH2Logon
         RemoveHandler Me.wbLogin.LoadCompleted, AddressOf Me.wbLogin_LoadCompleted
 
 
-        Dim iOption As Integer
-        Dim myItem As IntPtr
-        Dim myValue As Integer = 0
-        Dim mySize As Integer = 0
-
-        iOption = INTERNET_OPTION_END_BROWSER_SESSION
         ' This option ends the WinINet browser session and takes no buffer, so a zero pointer and
         ' size are passed.
-        InternetSetOption(IntPtr.Zero, iOption, myItem, mySize)
+        InternetSetOption(IntPtr.Zero, INTERNET_OPTION_END_BROWSER_SESSION, IntPtr.Zero, 0)
 
     End Sub
 
@@ -235,10 +229,6 @@ Public Class FileSharingOAUTH2Logon
         Dim bContinue As Boolean = False
 
         If wbLogin Is Nothing Then
-            Exit Sub
-        End If
-        If wbLogin.Document Is Nothing Then
-            Me.ShowBrowser()
             Exit Sub
         End If
         If wbLogin.Document Is Nothing Then

@@ -16,9 +16,6 @@ Partial Public Class OpenCaseAttachmentsFmw
 
     Private mnDialogLoaded As Long
 
-    Private gbHeaderDoubleClicked As Boolean
-    Private mnLastHeaderLeftButtonUp As Long
-
     Private mbUseDocFolders As Boolean
 
     ''' <summary>
@@ -794,7 +791,6 @@ Partial Public Class OpenCaseAttachmentsFmw
         Dim cItem As TextBlock = Nothing
         Dim oRef As Object = Nothing
         Dim oItem As ListViewItem = Nothing
-        Dim oVisualUp As Object = Nothing
 
         Try
             cItem = TryCast(e.OriginalSource, TextBlock)
@@ -868,7 +864,6 @@ Partial Public Class OpenCaseAttachmentsFmw
             'Multiple items may be selected at once
             Try
                 Dim blnDataLoaded As Boolean = False
-                Dim nCount As Integer
                 Dim oAtt As CaseAttachment
 
                 blnDataLoaded = False
@@ -896,7 +891,6 @@ Partial Public Class OpenCaseAttachmentsFmw
 
                 ' Flags are rebuilt so that only the current selection counts as clicked. An item
                 ' that is deselected and later selected again is therefore treated as new.
-                nCount = 0
                 For Each oAtt In lvCaseDocuments.Items
                     oAtt.AlreadyClicked = False
                 Next

@@ -24,7 +24,6 @@ Class PDFConverter
     ''' here, never reset.
     ''' </summary>
     Public Shared Function ConvertToPDF(ByVal myDispatcher As System.Windows.Threading.Dispatcher, ByVal nTrackReference As Integer, ByVal nVersion As Integer, ByVal bIncludeTrackChanges As Boolean, ByRef bKillWord As Boolean) As String
-        Dim strResult As String = System.String.Empty
         If System.String.IsNullOrEmpty(msTempFolder) = True Then
             Return System.String.Empty
         End If
@@ -157,7 +156,6 @@ Class PDFConverter
 
                     End Try
                     oApp = Nothing
-                    Dim oWords As Microsoft.Office.Interop.Word.Documents
                     Dim oWord_RTF As Microsoft.Office.Interop.Word.Document
                     ' Word counts as in use by someone else when it already has any document open.
                     ' In that case it is only released and left running. Otherwise it is quit and
@@ -553,13 +551,11 @@ Class PDFConverter
                     oPresentation = oPowerPointApp.Presentations.Open(strOriginalFileDoc, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Core.MsoTriState.msoTrue)
                     'necessary otherwise always starts converting the next presentation before the first has finished
                     System.Windows.Forms.Application.DoEvents()
-                    Dim myIfmt As Microsoft.Office.Interop.PowerPoint.PpFixedFormatIntent
-                    myIfmt = Microsoft.Office.Interop.PowerPoint.PpFixedFormatIntent.ppFixedFormatIntentPrint
                     Try
                         ' Exports slides for print intent to the same base name with ".PDF".
                         ' Hidden slides are left out, the whole range is used, and document
                         ' properties are not included.
-                        oPresentation.ExportAsFixedFormat(System.String.Concat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")), ".PDF"), Microsoft.Office.Interop.PowerPoint.PpFixedFormatType.ppFixedFormatTypePDF, myIfmt, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Interop.PowerPoint.PpPrintHandoutOrder.ppPrintHandoutVerticalFirst, Microsoft.Office.Interop.PowerPoint.PpPrintOutputType.ppPrintOutputSlides, Microsoft.Office.Core.MsoTriState.msoFalse, Nothing, Microsoft.Office.Interop.PowerPoint.PpPrintRangeType.ppPrintAll, "", False, True, True, True, False, System.Reflection.Missing.Value)
+                        oPresentation.ExportAsFixedFormat(System.String.Concat(strOriginalFileDoc.Substring(0, strOriginalFileDoc.LastIndexOf(".")), ".PDF"), Microsoft.Office.Interop.PowerPoint.PpFixedFormatType.ppFixedFormatTypePDF, Microsoft.Office.Interop.PowerPoint.PpFixedFormatIntent.ppFixedFormatIntentPrint, Microsoft.Office.Core.MsoTriState.msoFalse, Microsoft.Office.Interop.PowerPoint.PpPrintHandoutOrder.ppPrintHandoutVerticalFirst, Microsoft.Office.Interop.PowerPoint.PpPrintOutputType.ppPrintOutputSlides, Microsoft.Office.Core.MsoTriState.msoFalse, Nothing, Microsoft.Office.Interop.PowerPoint.PpPrintRangeType.ppPrintAll, "", False, True, True, True, False, System.Reflection.Missing.Value)
                     Catch ex3 As Exception
                         ' A failed export shows a blocking message box and then continues to close
                         ' and quit. The result is still decided by whether the PDF file exists.

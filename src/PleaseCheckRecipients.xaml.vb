@@ -16,8 +16,6 @@ Public Class PleaseCheckRecipients
     ''' </summary>
     Private mnDialogLoaded As Long = DateTime.Now.Ticks
     Private moLastWindowstate As WindowState = WindowState.Normal
-    Private gbHeaderDoubleClicked As Boolean
-    Private mnLastHeaderLeftButtonUp As Long
     Public Property Cancelled As Boolean
     Public Property CaseCode As String
     Public Property CaseDescription As String
@@ -487,7 +485,6 @@ Private Sub btnCCLinkCancel_Click(sender As Object, e As System.Windows.RoutedEv
         oParent = VisualTreeHelper.GetParent(oParent)
         If oParent Is Nothing Then Exit Sub
 
-        grdvRowPres = Nothing
         grdvRowPres = TryCast(oParent, Windows.Controls.GridViewRowPresenter)
 
         If grdvRowPres Is Nothing = True Then
@@ -515,7 +512,6 @@ Private Sub btnCCLinkCancel_Click(sender As Object, e As System.Windows.RoutedEv
             If nSelectedIndex = nCount Then nSelectedIndex = -1
         End If
 
-        oNew = Nothing
         oNew = New ChangeAssociateType(KHWPFMatSearch.Globals.AssociateLabel)
 
         oNew.oTypes = oTypes

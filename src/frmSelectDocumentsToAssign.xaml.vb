@@ -71,8 +71,7 @@ Partial Public Class frmSelectDocumentsToAssign
             Dim glMin = New GridLength(7, GridUnitType.Star)
             If Me.ActualWidth <= 0 Then Return glMin
             If Me.ActualWidth < 1000 Then
-                Dim gl = New GridLength(1, GridUnitType.Star)
-                Return gl
+                Return New GridLength(1, GridUnitType.Star)
             Else
                 Return glMin
             End If
@@ -87,8 +86,7 @@ Partial Public Class frmSelectDocumentsToAssign
             Dim glMin = New GridLength(3, GridUnitType.Star)
             If Me.ActualWidth <= 0 Then Return glMin
             If Me.ActualWidth < 1000 Then
-                Dim gl = New GridLength(298, GridUnitType.Pixel)
-                Return gl
+                Return New GridLength(298, GridUnitType.Pixel)
             Else
                 Return glMin
             End If
@@ -372,7 +370,6 @@ Partial Public Class frmSelectDocumentsToAssign
 
         End Try
         Try
-            oB = Nothing
             oB = oi.GetBindingExpression(ComboBox.ItemsSourceProperty)
             If Not oB Is Nothing Then oB.UpdateTarget()
         Catch ex As Exception
@@ -414,10 +411,7 @@ Partial Public Class frmSelectDocumentsToAssign
         InitializeComponent()
         mbForSend = bForSend
         Me.Title = "Select documents to Assign to this " & LabelHelper.GlobalCaseLabel
-        Dim sApp As String
-        sApp = GetAdobeViewer()
-
-        PreviewControl.AdobePreviewer = sApp
+        PreviewControl.AdobePreviewer = GetAdobeViewer()
 
         If Not mtIdleDialog Is Nothing Then
             Try
@@ -547,10 +541,6 @@ Partial Public Class frmSelectDocumentsToAssign
         ' The file type is the upper-cased extension without its dot, for example "report.pdf"
         ' gives "PDF". A path with no extension gives "".
         pvPreview.PreviewFile("foo", msPreviewDoc, IO.Path.GetExtension(msPreviewDoc).Replace(".", "").ToUpper, "", 0)
-        Try
-        Catch ex As Exception
-
-        End Try
 
     End Sub
     Private Sub btnExpand_Click(sender As Object, e As RoutedEventArgs) Handles btnExpand.Click
