@@ -322,7 +322,7 @@ Public Class AddCaseAttachmentsFmw
             'do nothing
         End Try
         If Me.poType.IsOpen Then
-            Me.poType.IsOpen() = False
+            Me.poType.IsOpen = False
             Me.ProcessTypeFilter()
         End If
         If Me.poClass.IsOpen Then
@@ -354,7 +354,7 @@ Public Class AddCaseAttachmentsFmw
             'do nothing
         End Try
         If Me.poClass.IsOpen Then
-            Me.poClass.IsOpen() = False
+            Me.poClass.IsOpen = False
             Me.ProcessClassFilter()
         End If
         If Me.poType.IsOpen Then

@@ -855,8 +855,8 @@ Partial Public Class OpenCaseAttachmentsFmw
         ' An empty selection resets every flag and submits "about:blank" with reference 0. The
         ' tick skips that value, so the only effect is to cancel or replace any pending preview.
         If lvCaseDocuments.SelectedItems.Count = 0 Then
-            For Each oITem As CaseAttachment In lvCaseDocuments.Items
-                oITem.AlreadyClicked = False
+            For Each oItem As CaseAttachment In lvCaseDocuments.Items
+                oItem.AlreadyClicked = False
             Next
             SubmitPreview("about:blank", "about:blank", "about:blank", 0)
             Exit Sub

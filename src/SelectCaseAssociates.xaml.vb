@@ -194,7 +194,7 @@ Public Class SelectCaseAssociates
 
 #End Region
 
-#Region "Box and List Contols event Processing"
+#Region "Box and List Controls event Processing"
 
     Private Sub btnTo_GotFocus(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnTo.GotFocus
         msLastFocus = "TO"
