@@ -98,7 +98,7 @@ Class AboutThisAddin
         cbClientname.Content = cbClientname.Content.ToString.Replace("Client", ClientLabel)
         cbCaseDescription.Content = cbCaseDescription.Content.ToString.Replace("Case", CaseLabel)
 
-        cbStripEmailChain.ToolTip = cbStripEmailChain.ToolTip().ToString.Replace("Case", CaseLabel)
+        cbStripEmailChain.ToolTip = cbStripEmailChain.ToolTip.ToString.Replace("Case", CaseLabel)
         cbIgnoreLocalAddresses.ToolTip = cbIgnoreLocalAddresses.ToolTip.ToString.Replace("Case", CaseLabel)
         cbConvertToPDF.ToolTip = cbConvertToPDF.ToolTip.ToString.Replace("Case", CaseLabel)
         cbIgnoreAllAddresses.ToolTip = cbIgnoreAllAddresses.ToolTip.ToString.Replace("Case", CaseLabel)
